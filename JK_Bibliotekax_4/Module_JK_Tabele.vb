@@ -24,7 +24,7 @@ Public Module Module_JK_Tabele
             Tabeal_STAT()
             Forma.Tag = True
         Catch ex As Exception
-            JK_Komunikat(_Tlo.Ostrzezenie, _Ikona.Blad, "Brak połączenia z bazą danych", ex.Message, "", _Button_Ikona.Ok, "", _Button_Ikona.Brak, True, -1, DialogResult.OK, -1, "", _Button_Ikona.Brak, Nothing)
+            JK_Komunikat(_Tlo.Ostrzezenie, _Ikona.Blad, "Błąd", "Brak połączenia z bazą danych:" & vbCrLf & ex.Message, "", _Button_Ikona.Ok, "", _Button_Ikona.Brak, True, -1, DialogResult.OK, -1, "", _Button_Ikona.Brak, Nothing)
             Forma.Tag = False
         End Try
     End Sub

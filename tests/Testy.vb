@@ -101,7 +101,7 @@ Public Class Testy
                               Okno.Close()
                           End Sub)
                 Ustal_Connection(Forma, True, "KB;KP", True)
-                Assert.Equal("Brak połączenia z bazą danych", Tytul)
+                Assert.Equal("Błąd", Tytul)
                 Assert.False(Forma.Tag)
             End Using
         Finally
