@@ -38,8 +38,7 @@ Namespace CDNHeal
 
         Public Function AddNew() As Kategoria
             Dim Nowa As New Kategoria
-            Dim Baza = Sesja.Baza
-            Sesja.Nowe.Add(Sub() Nowa.ID = CDNBase.Baza.Tabela(Baza, "INSERT INTO cdn.Kategorie (Kat_KodOgolny, Kat_KodSzczegol, Kat_Opis, Kat_Typ, Kat_Poziom) " &
+            Sesja.Nowe.Add(Sub() Nowa.ID = CDNBase.Baza.Tabela(Sesja.Baza, "INSERT INTO cdn.Kategorie (Kat_KodOgolny, Kat_KodSzczegol, Kat_Opis, Kat_Typ, Kat_Poziom) " &
                 "VALUES (@KodOgolny, @Kod, @Opis, @Typ, @Poziom); SELECT last_insert_rowid()", "@KodOgolny", Nowa.KodOgolny, "@Kod", Nowa.Kod, "@Opis", Nowa.Opis, "@Typ", Nowa.Typ, "@Poziom", Nowa.Poziom).Rows(0)(0))
             Return Nowa
         End Function
