@@ -121,13 +121,14 @@ Public Class Form1
                             ' Each date is taken as dd?mm?yyyy, ignoring the separators at
                             ' positions 3 and 6, and rebuilt as yyyy-mm-dd. The trim runs before
                             ' the inner Mid, so a leading space shifts every part. A failure here
-                            ' is only logged, and the document is still built and may be saved.
+                            ' is logged and passed on, so the document is not saved.
                             Dokument.DataZap = Mid(Mid(Numer_Dokumentu, 8, 10).ToString.Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 8, 10).ToString.Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 8, 10).ToString.Trim, 1, 2)
                             Dokument.DataOpe = Mid(Mid(Numer_Dokumentu, 28, 10).ToString.Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 28, 10).ToString.Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 28, 10).ToString.Trim, 1, 2)
                             Dokument.DataWys = Mid(Mid(Numer_Dokumentu, 18, 10).ToString.Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 18, 10).ToString.Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 18, 10).ToString.Trim, 1, 2)
                             oo()
                         Catch ex As Exception
                             Form_Status_Dodaj_Opis("#CBłąd! => " & CType(wiersz(0), Object).ToString, False, "", False, False)
+                            Throw
                         End Try
 
                         Dokument.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='przelew'")

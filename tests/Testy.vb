@@ -161,7 +161,7 @@ Public Class Testy
         Assert.Equal(10, Wpisy("Rej_Dokument LIKE 'L/%'").Length)
 
         Assert.Contains(Importuj(Naglowek("Z/1", "", "1.12.2026")), Function(l) l.StartsWith("#CBłąd! => "))
-        Assert.Single(Wpisy("TRIM(Rej_Dokument) = 'Z/1'"))
+        Assert.Empty(Wpisy("TRIM(Rej_Dokument) = 'Z/1'"))
     End Sub
 
     <Fact>
