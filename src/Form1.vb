@@ -122,18 +122,18 @@ Public Class Form1
                             ' positions 3 and 6, and rebuilt as yyyy-mm-dd. The trim runs before
                             ' the inner Mid, so a leading space shifts every part. A failure here
                             ' is logged and passed on, so the document is not saved.
-                            Dokument.DataZap = Mid(Mid(Numer_Dokumentu, 8, 10).ToString.Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 8, 10).ToString.Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 8, 10).ToString.Trim, 1, 2)
-                            Dokument.DataOpe = Mid(Mid(Numer_Dokumentu, 28, 10).ToString.Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 28, 10).ToString.Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 28, 10).ToString.Trim, 1, 2)
-                            Dokument.DataWys = Mid(Mid(Numer_Dokumentu, 18, 10).ToString.Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 18, 10).ToString.Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 18, 10).ToString.Trim, 1, 2)
+                            Dokument.DataZap = Mid(Mid(Numer_Dokumentu, 8, 10).Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 8, 10).Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 8, 10).Trim, 1, 2)
+                            Dokument.DataOpe = Mid(Mid(Numer_Dokumentu, 28, 10).Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 28, 10).Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 28, 10).Trim, 1, 2)
+                            Dokument.DataWys = Mid(Mid(Numer_Dokumentu, 18, 10).Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 18, 10).Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 18, 10).Trim, 1, 2)
                             oo()
                         Catch ex As Exception
-                            Form_Status_Dodaj_Opis("#CBłąd! => " & CType(wiersz(0), Object).ToString, False, "", False, False)
+                            Form_Status_Dodaj_Opis("#CBłąd! => " & wiersz(0).ToString, False, "", False, False)
                             Throw
                         End Try
 
                         Dokument.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='przelew'")
 
-                        Dokument.Termin = Mid(Mid(Numer_Dokumentu, 38, 10).ToString.Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 38, 10).ToString.Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 38, 10).ToString.Trim, 1, 2)
+                        Dokument.Termin = Mid(Mid(Numer_Dokumentu, 38, 10).Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 38, 10).Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 38, 10).Trim, 1, 2)
                         ' A non-blank field at 58 marks the document as a correction of that
                         ' number.
                         If Mid(Numer_Dokumentu, 58, 10).Trim <> "" Then
@@ -146,7 +146,7 @@ Public Class Form1
                             Pozycja = Dokument.Elementy.AddNew
                             ' Line layout: 3-11 category code, 24-28 rate, 31-42 net, 43-54 VAT.
                             Dim Stawka As String = Mid(rekord, 24, 5).Trim
-                            Select Case Stawka.ToString.ToUpper
+                            Select Case Stawka.ToUpper
                                 ' "ZW" is posted as rate 0 with flag 1. Every other rate gets flag
                                 ' 2.
                                 Case "ZW"
@@ -200,9 +200,9 @@ Public Class Form1
                         End If
                     Catch ex As Exception
                         If Not IsNothing(ex.InnerException) Then
-                            Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! " & Chr(13) & Chr(10) & ex.Message & Chr(13) & Chr(10) & ex.InnerException.Message & Chr(13) & Chr(10) & CType(wiersz(0), Object).ToString, False, "", False, False)
+                            Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! " & vbCrLf & ex.Message & vbCrLf & ex.InnerException.Message & vbCrLf & wiersz(0).ToString, False, "", False, False)
                         Else
-                            Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! " & Chr(13) & Chr(10) & ex.Message & Chr(13) & Chr(10) & CType(wiersz(0), Object).ToString, False, "", False, False)
+                            Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! " & vbCrLf & ex.Message & vbCrLf & wiersz(0).ToString, False, "", False, False)
                         End If
                     End Try
                     ' Checked after processing, so the tenth document is still attempted before a
@@ -212,7 +212,7 @@ Public Class Form1
                         Exit For
                     End If
                 Catch ex As Exception
-                    Form_Status_Dodaj_Opis("#CBłąd! => " & CType(wiersz(0), Object).ToString, False, "", False, False)
+                    Form_Status_Dodaj_Opis("#CBłąd! => " & wiersz(0).ToString, False, "", False, False)
                 End Try
             Next
 
