@@ -96,10 +96,10 @@ Public Class Form1
                     ' The counter is raised before processing, so it counts attempts, including
                     ' failed and duplicate documents.
                     Licznik_Dokumentow = Licznik_Dokumentow + 1
-                    Dim Numer_Dokumentu As String = CType(wiersz(0), String)
+                    Dim Naglowek_Dokumentu As String = CType(wiersz(0), String)
                     ' Header layout (Mid is 1-based, 10 chars each): 8 entry date, 18 issue date,
                     ' 28 operation date, 38 due date, 48 number, 58 corrected document number.
-                    Dim Dokument_Numer = Mid(Numer_Dokumentu, 48, 10)
+                    Dim Dokument_Numer = Mid(Naglowek_Dokumentu, 48, 10)
                     TSL_Status.Text = "Generuję zapisy vat (" & Licznik_Dokumentow & " z " & tbl_Faktury.Count & ") dokument: " & Dokument_Numer
                     Form_Status_Dodaj_Opis(TSL_Status.Text, False, "", False, False)
                     My.Application.DoEvents()
@@ -122,9 +122,9 @@ Public Class Form1
                             ' positions 3 and 6, and rebuilt as yyyy-mm-dd. The trim runs before
                             ' the inner Mid, so a leading space shifts every part. A failure here
                             ' is logged and passed on, so the document is not saved.
-                            Dokument.DataZap = Mid(Mid(Numer_Dokumentu, 8, 10).Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 8, 10).Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 8, 10).Trim, 1, 2)
-                            Dokument.DataOpe = Mid(Mid(Numer_Dokumentu, 28, 10).Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 28, 10).Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 28, 10).Trim, 1, 2)
-                            Dokument.DataWys = Mid(Mid(Numer_Dokumentu, 18, 10).Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 18, 10).Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 18, 10).Trim, 1, 2)
+                            Dokument.DataZap = Mid(Mid(Naglowek_Dokumentu, 8, 10).Trim, 7, 4) & "-" & Mid(Mid(Naglowek_Dokumentu, 8, 10).Trim, 4, 2) & "-" & Mid(Mid(Naglowek_Dokumentu, 8, 10).Trim, 1, 2)
+                            Dokument.DataOpe = Mid(Mid(Naglowek_Dokumentu, 28, 10).Trim, 7, 4) & "-" & Mid(Mid(Naglowek_Dokumentu, 28, 10).Trim, 4, 2) & "-" & Mid(Mid(Naglowek_Dokumentu, 28, 10).Trim, 1, 2)
+                            Dokument.DataWys = Mid(Mid(Naglowek_Dokumentu, 18, 10).Trim, 7, 4) & "-" & Mid(Mid(Naglowek_Dokumentu, 18, 10).Trim, 4, 2) & "-" & Mid(Mid(Naglowek_Dokumentu, 18, 10).Trim, 1, 2)
                             oo()
                         Catch ex As Exception
                             Form_Status_Dodaj_Opis("#CBłąd! => " & wiersz(0).ToString, False, "", False, False)
@@ -133,12 +133,12 @@ Public Class Form1
 
                         Dokument.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='przelew'")
 
-                        Dokument.Termin = Mid(Mid(Numer_Dokumentu, 38, 10).Trim, 7, 4) & "-" & Mid(Mid(Numer_Dokumentu, 38, 10).Trim, 4, 2) & "-" & Mid(Mid(Numer_Dokumentu, 38, 10).Trim, 1, 2)
+                        Dokument.Termin = Mid(Mid(Naglowek_Dokumentu, 38, 10).Trim, 7, 4) & "-" & Mid(Mid(Naglowek_Dokumentu, 38, 10).Trim, 4, 2) & "-" & Mid(Mid(Naglowek_Dokumentu, 38, 10).Trim, 1, 2)
                         ' A non-blank field at 58 marks the document as a correction of that
                         ' number.
-                        If Mid(Numer_Dokumentu, 58, 10).Trim <> "" Then
+                        If Mid(Naglowek_Dokumentu, 58, 10).Trim <> "" Then
                             Dokument.Korekta = 1
-                            Dokument.KorektaDo = Mid(Numer_Dokumentu, 58, 10).Trim
+                            Dokument.KorektaDo = Mid(Naglowek_Dokumentu, 58, 10).Trim
                         End If
 
                         For Each rekord As String In CType(wiersz(1), IEnumerable)
@@ -175,14 +175,14 @@ Public Class Form1
                                     Pozycja.Kategoria = JK_OPT_Sesja.CreateObject("CDN.Kategorie").Item("Kat_KodSzczegol = '" & Mid(rekord, 3, 9).Trim.Replace("'", "''") & "'")
                                 Catch ex As Exception
                                     Dim Sesja_Kategorii = JK_OPT_Login.CreateSession
-                                    Dim Obiekt_Towarow As CDNHeal.Kategorie = Sesja_Kategorii.CreateObject("CDN.Kategorie")
-                                    Dim Pozycja11 As CDNHeal.Kategoria
-                                    Pozycja11 = Obiekt_Towarow.AddNew
-                                    Pozycja11.KodOgolny = Mid(rekord, 3, 9).Trim
-                                    Pozycja11.Kod = Mid(rekord, 3, 9).Trim
-                                    Pozycja11.Opis = ""
-                                    Pozycja11.Typ = 1
-                                    Pozycja11.Poziom = 1
+                                    Dim Obiekt_Kategorii As CDNHeal.Kategorie = Sesja_Kategorii.CreateObject("CDN.Kategorie")
+                                    Dim Nowa_Kategoria As CDNHeal.Kategoria
+                                    Nowa_Kategoria = Obiekt_Kategorii.AddNew
+                                    Nowa_Kategoria.KodOgolny = Mid(rekord, 3, 9).Trim
+                                    Nowa_Kategoria.Kod = Mid(rekord, 3, 9).Trim
+                                    Nowa_Kategoria.Opis = ""
+                                    Nowa_Kategoria.Typ = 1
+                                    Nowa_Kategoria.Poziom = 1
                                     Sesja_Kategorii.Save()
 
                                     Pozycja.Kategoria = JK_OPT_Sesja.CreateObject("CDN.Kategorie").Item("Kat_KodSzczegol = '" & Mid(rekord, 3, 9).Trim.Replace("'", "''") & "'")
@@ -266,10 +266,10 @@ Public Class Form1
 
                 For Each baza In Lista_Baz
                     Dim Lista_Rekordow() As String = baza.Split({Nazwa_Bazy & "BAZA"}, StringSplitOptions.None)
-                    For Each dokument In Lista_Rekordow
+                    For Each rekord In Lista_Rekordow
                         ' Only "SP" (document header) and "AA" (VAT line) records are kept. Any
                         ' other two-character type is silently dropped.
-                        Dim Typ_Wiersza As String = Mid(dokument, 1, 2).Trim.ToUpper
+                        Dim Typ_Wiersza As String = Mid(rekord, 1, 2).Trim.ToUpper
 
                         ' A new header closes the previous document by attaching the lines
                         ' collected so far. "AA" lines that come before the first "SP" are not
@@ -281,9 +281,9 @@ Public Class Form1
                             End If
                             ' Each entry is a two-element array: (0) the header text, (1) an
                             ' ArrayList of its line records.
-                            Lista_Dokumentow_temp.Add({dokument, New ArrayList})
+                            Lista_Dokumentow_temp.Add({rekord, New ArrayList})
                         ElseIf Typ_Wiersza = "AA" Then
-                            Lista_Pozycji.Add(dokument)
+                            Lista_Pozycji.Add(rekord)
                         End If
                     Next
                 Next
@@ -341,7 +341,7 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub ComboBox1_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles ComboBox_Bazy_Wielofirmowosc.SelectedIndexChanged
+    Private Sub ComboBox_Bazy_Wielofirmowosc_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles ComboBox_Bazy_Wielofirmowosc.SelectedIndexChanged
         If _Licencja_WersjaNr > 1 Then
             ' The item text is split on ";", and its second part is used as the database name.
             Dim dane = ComboBox_Bazy_Wielofirmowosc.Text.Split(";")
