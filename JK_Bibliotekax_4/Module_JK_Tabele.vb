@@ -21,7 +21,7 @@ Public Module Module_JK_Tabele
             Connection_Baza = New SqlConnection(Connection_String(ConfigurationManager.AppSettings("Baza")))
             Connection_Baza.Open()
             Tabela_WykonajPolecenie_Baza_Command = New SqlCommand With {.Connection = Connection_Baza, .CommandTimeout = 15, .CommandType = CommandType.Text}
-            Tabeal_STAT()
+            Tabela_STAT()
             Forma.Tag = True
         Catch ex As Exception
             JK_Komunikat(_Tlo.Ostrzezenie, _Ikona.Blad, "Błąd", "Brak połączenia z bazą danych:" & vbCrLf & ex.Message, "", _Button_Ikona.Ok, "", _Button_Ikona.Brak, True, -1, DialogResult.OK, -1, "", _Button_Ikona.Brak, Nothing)
@@ -38,7 +38,7 @@ Public Module Module_JK_Tabele
     End Function
 
     ' The server and database of Connection_Baza, in the lower status strip.
-    Public Sub Tabeal_STAT()
+    Public Sub Tabela_STAT()
         Forma_Glowna.TSL_Baza.Text = "Serwer: " & Connection_Baza.DataSource & "  Baza: " & Connection_Baza.Database
     End Sub
 

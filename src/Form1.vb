@@ -361,7 +361,7 @@ Public Class Form1
             Tabela_WykonajPolecenie_Baza_Command.CommandTimeout = 15
             Tabela_WykonajPolecenie_Baza_Command.CommandType = CommandType.Text
 
-            Tabeal_STAT()
+            Tabela_STAT()
         End If
 
     End Sub
