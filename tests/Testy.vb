@@ -80,7 +80,7 @@ Public Class Testy
     End Function
 
     <Fact>
-    Sub J1_Program_otwiera_okno_glowne()
+    Sub Program_otwiera_okno_glowne()
         Using Forma As New Form1
             Forma.Show()
             Assert.Equal("Import VAT z WRI [DEMO ver.1.0.0.0]", Forma.Text)
@@ -91,7 +91,7 @@ Public Class Testy
     End Sub
 
     <Fact>
-    Sub J1_Bez_bazy_komunikat()
+    Sub Bez_bazy_komunikat()
         Dim Serwer = _Serwer, Tytul = ""
         _Serwer = "localhost,1"
         Try
@@ -110,7 +110,7 @@ Public Class Testy
     End Sub
 
     <Fact>
-    Sub J2_Otwarcie_pliku_i_anulowanie()
+    Sub Otwarcie_pliku_i_anulowanie()
         Using Forma As New Form1
             Forma.Show()
             Otworz(Forma, Plik(Naglowek("A/1") & Linia("TOWARY", "23", "100.00", "23.00") & Naglowek("A/2") & Linia("TOWARY", "8", "10.00", "0.80")))
@@ -123,7 +123,7 @@ Public Class Testy
     End Sub
 
     <Fact>
-    Sub J2_Podzial_na_dokumenty_i_linie()
+    Sub Podzial_na_dokumenty_i_linie()
         Using Forma As New Form1
             Forma.Show()
             Otworz(Forma, Plik(Linia("PRZED", "23", "1.00", "0.23") & Naglowek("B/1") & Linia("B1", "23", "1.00", "0.23") & "KSBAZAXXinny" &
@@ -136,7 +136,7 @@ Public Class Testy
     End Sub
 
     <Fact>
-    Sub J3_Import_zapisuje_wpisy_VAT()
+    Sub Import_zapisuje_wpisy_VAT()
         Dim Log = Importuj(Naglowek("FŁ/1") & Linia("TOWARY", "23", "100.00", "23.00") & Linia("NOWA1", "ZW", "50.00", "0.00") &
                            Naglowek("FŁ/2", "FŁ/1") & Linia("TOWARY", "8", "-10.50", "-0.84"))
         Assert.Contains("Generuję zapisy vat (2 z 2) dokument: FŁ/2      ", Log)
@@ -150,7 +150,7 @@ Public Class Testy
     End Sub
 
     <Fact>
-    Sub J3_Duplikaty_limit_DEMO_i_bledna_data()
+    Sub Duplikaty_limit_DEMO_i_bledna_data()
         Dim Tresc = Naglowek("D/1") & Linia("TOWARY", "23", "1.00", "0.23")
         Importuj(Tresc)
         Assert.Contains("#CBłąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & Wpisy("TRIM(Rej_Dokument) = 'D/1'").Single()!Rej_ID, Importuj(Tresc))
@@ -165,7 +165,7 @@ Public Class Testy
     End Sub
 
     <Fact>
-    Sub J4_Wybor_firmy()
+    Sub Wybor_firmy()
         Using Forma As New Form1
             Forma.Show()
             _Licencja_WersjaNr = 2
@@ -183,7 +183,7 @@ Public Class Testy
     End Sub
 
     <Fact>
-    Sub J5_Opcje_importu()
+    Sub Opcje_importu()
         Try
             Using Forma As New Form1
                 Forma.Show()
